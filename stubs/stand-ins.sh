@@ -1,0 +1,53 @@
+#!/usr/bin/env bash
+# Installs and starts on this machine what OnlineOrderImport needs and cannot have here: PostgreSQL behind
+# the SQL Server stand-in (stubs/SqlServerStandIn) with the login orderimport / orderimport and the database
+# onlineorders (src/Database/Schema.sql), and Xvfb with a window manager (openbox, which minimizes as
+# the program expects) where there is no display.
+#   bash stubs/stand-ins.sh        start them
+#   bash stubs/stand-ins.sh run    start them, then build the program and start it
+#   bash stubs/stand-ins.sh test   start them, then build and run the tests
+set -euo pipefail
+here=$(cd "$(dirname "$0")" && pwd)
+top=$(dirname "$here")
+logs=$here/log
+mkdir -p "$logs"
+
+missing=""
+for p in mono-complete xvfb openbox postgresql; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
+if [ -n "$missing" ]; then
+  apt-get update -qq
+  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >"$logs/apt.log"
+fi
+
+wait_port() { for _ in $(seq 60); do (echo >"/dev/tcp/127.0.0.1/$1") 2>/dev/null && return 0; sleep 1; done; echo "nothing listens on port $1" >&2; return 1; }
+
+# PostgreSQL: the login and, when it is missing, the database with its schema
+pg_ctlcluster "$(ls /etc/postgresql | sort -n | tail -1)" main start 2>/dev/null || true
+wait_port 5432
+pgsql() { su postgres -c "psql -qtAc \"$1\""; }
+[ "$(pgsql "select 1 from pg_roles where rolname = 'orderimport'")" = 1 ] || pgsql "create role orderimport login password 'orderimport'"
+if [ "$(pgsql "select 1 from pg_database where datname = 'onlineorders'")" != 1 ]; then
+  su postgres -c "createdb -O orderimport onlineorders"
+  PGPASSWORD=orderimport psql -q -h 127.0.0.1 -U orderimport -d onlineorders -v ON_ERROR_STOP=1 -f "$top/src/Database/Schema.sql"
+fi
+
+# The SQL Server stand-in on 127.0.0.1:1433
+pkill -f SqlServerStandIn.dll 2>/dev/null || true
+dotnet build -nologo -v q -c Release "$here/SqlServerStandIn" -o "$here/SqlServerStandIn/bin/out" >"$logs/build-sql.log"
+nohup dotnet "$here/SqlServerStandIn/bin/out/SqlServerStandIn.dll" >"$logs/sql-server.log" 2>&1 &
+wait_port 1433
+
+if [ -z "${DISPLAY:-}" ]; then
+  pgrep -f "Xvfb :99" >/dev/null || { nohup Xvfb :99 -screen 0 1024x768x24 >"$logs/xvfb.log" 2>&1 & sleep 1; }
+  export DISPLAY=:99
+  pgrep -x openbox >/dev/null || { nohup openbox >"$logs/openbox.log" 2>&1 & sleep 1; }
+fi
+export MONO_IOMAP=all
+
+case "${1:-}" in
+  run)
+    dotnet build -nologo -v q -c Release "$top/src" >"$logs/build-program.log"
+    cd "$top/src/bin/Release/net48" && exec mono OnlineOrderImport.exe ;;
+  test)
+    exec dotnet test "$top/tests/OnlineOrderImport.Tests" ;;
+esac
