@@ -140,6 +140,7 @@ Start:
                 murl = "https://203.0.113.10/V1OnlineSyncService/V1OnlineSyncService.svc/"
             End If
             murlESM = "https://203.0.113.10/ESMSyncService/V1OnlineSyncService.svc/"
+            If gLocal = "L" And gIP <> "" Then murlESM = "https://" & gIP & "/ESMSyncService/V1OnlineSyncService.svc/"
 
             mUrlDownloadOrder = murl & "downloadorder"
             mUrlDeleteOrder = murl & "deleteorder"

@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Installs and starts on this machine what OnlineOrderImport needs and cannot have here: PostgreSQL behind
 # the SQL Server stand-in (stubs/SqlServerStandIn) with the login orderimport / orderimport and the database
-# onlineorders (src/Database/Schema.sql), and Xvfb with a window manager (openbox, which minimizes as
+# onlineorders (src/Database/Schema.sql), the sync-service stand-in (stubs/SyncServiceStandIn) on
+# 127.0.0.1:443 with its order file stubs/log/orders.json and its proxy on 127.0.0.1:8080, and Xvfb with a window manager (openbox, which minimizes as
 # the program expects) where there is no display.
 #   bash stubs/stand-ins.sh        start them
 #   bash stubs/stand-ins.sh run    start them, then build the program and start it
@@ -37,6 +38,15 @@ dotnet build -nologo -v q -c Release "$here/SqlServerStandIn" -o "$here/SqlServe
 nohup dotnet "$here/SqlServerStandIn/bin/out/SqlServerStandIn.dll" >"$logs/sql-server.log" 2>&1 &
 wait_port 1433
 
+# The sync-service stand-in on 127.0.0.1:443 and the proxy on 8080 that stands in for the internet
+pkill -f SyncServiceStandIn.dll 2>/dev/null || true
+[ -f "$logs/orders.json" ] || echo '{"V1OnlineSyncService": {}, "ESMSyncService": {}}' >"$logs/orders.json"
+dotnet build -nologo -v q -c Release "$here/SyncServiceStandIn" -o "$here/SyncServiceStandIn/bin/out" >"$logs/build-sync.log"
+nohup dotnet "$here/SyncServiceStandIn/bin/out/SyncServiceStandIn.dll" "$logs/orders.json" 8080 >"$logs/sync-service.log" 2>&1 &
+wait_port 443
+wait_port 8080
+export SYNC_ORDERS_FILE=$logs/orders.json
+
 if [ -z "${DISPLAY:-}" ]; then
   pgrep -f "Xvfb :99" >/dev/null || { nohup Xvfb :99 -screen 0 1024x768x24 >"$logs/xvfb.log" 2>&1 & sleep 1; }
   export DISPLAY=:99
@@ -47,7 +57,8 @@ export MONO_IOMAP=all
 case "${1:-}" in
   run)
     dotnet build -nologo -v q -c Release "$top/src" >"$logs/build-program.log"
-    cd "$top/src/bin/Release/net48" && exec mono OnlineOrderImport.exe ;;
+    cd "$top/src/bin/Release/net48" && http_proxy=http://127.0.0.1:8080 exec mono OnlineOrderImport.exe ;;
   test)
-    exec dotnet test "$top/tests/OnlineOrderImport.Tests" ;;
+    dotnet build -nologo -v q "$top/tests/OnlineOrderImport.Tests" >"$logs/build-tests.log" || { cat "$logs/build-tests.log"; exit 1; }
+    http_proxy=http://127.0.0.1:8080 exec dotnet test --no-build "$top/tests/OnlineOrderImport.Tests" ;;
 esac

@@ -8,6 +8,9 @@ Module Fixture
         File.WriteAllText(Application.StartupPath & "\ServerName.txt", "127.0.0.1" & vbCrLf & "onlineorders" & vbCrLf)
         File.WriteAllText(Application.StartupPath & "\ServerDetail.txt", Encrypt("orderimport") & vbCrLf & Encrypt("orderimport") & vbCrLf)
         File.WriteAllText(Application.StartupPath & "\SyncDetail.txt", "BRANCH1" & vbCrLf & "5" & vbCrLf & "L" & vbCrLf & "127.0.0.1" & vbCrLf)
+        File.WriteAllText(Application.StartupPath & "\ESMDetail.txt", "ESM01" & vbCrLf)
+        If Directory.Exists(ErrLogPath) Then Directory.Delete(ErrLogPath, True)
+        PutOrders("", "")
         If db.State <> ConnectionState.Open Then Connect()
         For Each table As String In {"porder", "porderupd", "PorderCount", "acm", "item", "ModuleName", "billtrackmst", "salepurchase1", "salepurchase2", "fifo"}
             gda.InsertUpdateDeleteRecord("delete from " & table)
@@ -25,10 +28,40 @@ Module Fixture
         Return form
     End Function
 
+    'Where CreateTextFile writes (My.Application.Info.DirectoryPath\ErrLog).
+    Public ReadOnly ErrLogPath As String = Path.Combine(Path.GetDirectoryName(GetType(FrmSync).Assembly.Location), "ErrLog")
+
+    'The sync-service stand-in's order file (stubs/stand-ins.sh names it): the lines it holds for BRANCH1
+    'on the online service and for ESM01 on the ESM service.
+    Public Sub PutOrders(online As String, esm As String)
+        File.WriteAllText(Environment.GetEnvironmentVariable("SYNC_ORDERS_FILE"),
+            "{""V1OnlineSyncService"": {""BRANCH1"": [" & online & "]}, ""ESMSyncService"": {""ESM01"": [" & esm & "]}}")
+    End Sub
+
+    Public Function OrderLine(orderNo As Integer, acno As Integer, itemc As Integer, Optional uid As String = "u1") As String
+        Return "{""OrderNo"": " & orderNo & ", ""OrderDt"": ""2026-12-14T00:00:00"", ""Slcd"": ""CL"", ""Acno"": " & acno & ", ""Itemc"": " & itemc &
+            ", ""Qty"": 3, ""FQty"": 1, ""Mrp"": 10.5, ""Srate"": 9.25, ""SmanId"": ""4"", ""UId"": """ & uid & """}"
+    End Function
+
+    Public Function HeldOrders() As String
+        Return File.ReadAllText(Environment.GetEnvironmentVariable("SYNC_ORDERS_FILE"))
+    End Function
+
+    Public Function Rows(sql As String) As Integer
+        Return gda.GetDataTable(sql).Rows.Count
+    End Function
+
+    'One sync as the timer and btnSync start it: BackgroundWorker1_DoWork on its own thread.
+    Public Sub Sync(form As FrmSync)
+        form.BackgroundWorker1.RunWorkerAsync()
+        WaitFor(Function() Not form.BackgroundWorker1.IsBusy)
+        Assert.False(form.BackgroundWorker1.IsBusy)
+    End Sub
+
     'Lets the form handle its window messages (minimize comes back from the window manager) until the
-    'condition holds or ten seconds have passed.
+    'condition holds or a minute has passed.
     Public Sub WaitFor(condition As Func(Of Boolean))
-        Dim deadline As Date = Now.AddSeconds(10)
+        Dim deadline As Date = Now.AddSeconds(60)
         While Not condition() AndAlso Now < deadline
             Application.DoEvents()
             Threading.Thread.Sleep(20)

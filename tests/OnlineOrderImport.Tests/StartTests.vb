@@ -8,7 +8,7 @@ Public Class StartTests
         Try
             Assert.Equal(ConnectionState.Open, db.State)
             Assert.Equal("BRANCH1", gBranchName)
-            Assert.Equal("No Internet Connectivity !!! Try later !", form.Label2.Text)
+            Assert.Equal("Connected", form.Label2.Text)
         Finally
             CloseFrmSync(form)
         End Try
