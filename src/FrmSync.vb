@@ -141,6 +141,7 @@ Start:
             End If
             murlESM = "https://203.0.113.10/ESMSyncService/V1OnlineSyncService.svc/"
             If gLocal = "L" And gIP <> "" Then murlESM = "https://" & gIP & "/ESMSyncService/V1OnlineSyncService.svc/"
+            If gLocal = "L" And gIP <> "" Then gFtpurl = "ftp://" & gFtpusername & "@" & gIP & "/"
 
             mUrlDownloadOrder = murl & "downloadorder"
             mUrlDeleteOrder = murl & "deleteorder"

@@ -2,8 +2,9 @@
 # Installs and starts on this machine what OnlineOrderImport needs and cannot have here: PostgreSQL behind
 # the SQL Server stand-in (stubs/SqlServerStandIn) with the login orderimport / orderimport and the database
 # onlineorders (src/Database/Schema.sql), the sync-service stand-in (stubs/SyncServiceStandIn) on
-# 127.0.0.1:443 with its order file stubs/log/orders.json and its proxy on 127.0.0.1:8080, and Xvfb with a window manager (openbox, which minimizes as
-# the program expects) where there is no display.
+# 127.0.0.1:443 with its order file stubs/log/orders.json and its proxy on 127.0.0.1:8080, the FTP server
+# (Debian's pyftpdlib) on 127.0.0.1:21 with its root in stubs/log/ftp, and Xvfb with a window manager
+# (openbox, which minimizes as the program expects) where there is no display.
 #   bash stubs/stand-ins.sh        start them
 #   bash stubs/stand-ins.sh run    start them, then build the program and start it
 #   bash stubs/stand-ins.sh test   start them, then build and run the tests
@@ -14,7 +15,7 @@ logs=$here/log
 mkdir -p "$logs"
 
 missing=""
-for p in mono-complete xvfb openbox postgresql; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
+for p in mono-complete xvfb openbox postgresql python3-pyftpdlib; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
 if [ -n "$missing" ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >"$logs/apt.log"
@@ -46,6 +47,13 @@ nohup dotnet "$here/SyncServiceStandIn/bin/out/SyncServiceStandIn.dll" "$logs/or
 wait_port 443
 wait_port 8080
 export SYNC_ORDERS_FILE=$logs/orders.json
+
+# The FTP server with the user and password that the program names, its orders folder (SyncFTP.txt) made
+pkill -f "pyftpdlib -i 127.0.0.1 -p 21 " 2>/dev/null || true
+export FTP_ROOT=$logs/ftp
+mkdir -p "$FTP_ROOT/Orders"
+nohup /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 21 -u ftpuser -P FTP_PASSWORD -d "$FTP_ROOT" -w >"$logs/ftp.log" 2>&1 &
+wait_port 21
 
 if [ -z "${DISPLAY:-}" ]; then
   pgrep -f "Xvfb :99" >/dev/null || { nohup Xvfb :99 -screen 0 1024x768x24 >"$logs/xvfb.log" 2>&1 & sleep 1; }

@@ -9,8 +9,12 @@ Module Fixture
         File.WriteAllText(Application.StartupPath & "\ServerDetail.txt", Encrypt("orderimport") & vbCrLf & Encrypt("orderimport") & vbCrLf)
         File.WriteAllText(Application.StartupPath & "\SyncDetail.txt", "BRANCH1" & vbCrLf & "5" & vbCrLf & "L" & vbCrLf & "127.0.0.1" & vbCrLf)
         File.WriteAllText(Application.StartupPath & "\ESMDetail.txt", "ESM01" & vbCrLf)
+        File.WriteAllText(Application.StartupPath & "\SyncFTP.txt", "Orders" & vbCrLf & "BT" & vbCrLf)
         If Directory.Exists(ErrLogPath) Then Directory.Delete(ErrLogPath, True)
         PutOrders("", "")
+        For Each held As String In Directory.GetFiles(FtpRoot, "*", SearchOption.AllDirectories)
+            File.Delete(held)
+        Next
         If db.State <> ConnectionState.Open Then Connect()
         For Each table As String In {"porder", "porderupd", "PorderCount", "acm", "item", "ModuleName", "billtrackmst", "salepurchase1", "salepurchase2", "fifo"}
             gda.InsertUpdateDeleteRecord("delete from " & table)
@@ -30,6 +34,9 @@ Module Fixture
 
     'Where CreateTextFile writes (My.Application.Info.DirectoryPath\ErrLog).
     Public ReadOnly ErrLogPath As String = Path.Combine(Path.GetDirectoryName(GetType(FrmSync).Assembly.Location), "ErrLog")
+
+    'The FTP server's root folder (stubs/stand-ins.sh names it), with the folders that SyncFTP.txt names.
+    Public ReadOnly FtpRoot As String = Environment.GetEnvironmentVariable("FTP_ROOT")
 
     'The sync-service stand-in's order file (stubs/stand-ins.sh names it): the lines it holds for BRANCH1
     'on the online service and for ESM01 on the ESM service.
