@@ -136,12 +136,12 @@ Start:
         Else
             If gLocal = "L" And gIP <> "" Then
                 murl = "https://" & gIP & "/V1OnlineSyncService/" & "V1OnlineSyncService.svc/"
+                murlESM = "https://" & gIP & "/ESMSyncService/V1OnlineSyncService.svc/"
+                gFtpurl = "ftp://" & gFtpusername & "@" & gIP & "/"
             Else
                 murl = "https://203.0.113.10/V1OnlineSyncService/V1OnlineSyncService.svc/"
+                murlESM = "https://203.0.113.10/ESMSyncService/V1OnlineSyncService.svc/"
             End If
-            murlESM = "https://203.0.113.10/ESMSyncService/V1OnlineSyncService.svc/"
-            If gLocal = "L" And gIP <> "" Then murlESM = "https://" & gIP & "/ESMSyncService/V1OnlineSyncService.svc/"
-            If gLocal = "L" And gIP <> "" Then gFtpurl = "ftp://" & gFtpusername & "@" & gIP & "/"
 
             mUrlDownloadOrder = murl & "downloadorder"
             mUrlDeleteOrder = murl & "deleteorder"
