@@ -58,11 +58,14 @@ Module Fixture
         Return gda.GetDataTable(sql).Rows.Count
     End Function
 
-    'One sync as the timer and btnSync start it: BackgroundWorker1_DoWork on its own thread.
-    Public Sub Sync(form As FrmSync)
+    'FrmSync shown, one sync as the timer and btnSync start it (BackgroundWorker1_DoWork on its own
+    'thread), and FrmSync closed.
+    Public Sub SyncOnce()
+        Dim form As FrmSync = ShowFrmSync()
         form.BackgroundWorker1.RunWorkerAsync()
         WaitFor(Function() Not form.BackgroundWorker1.IsBusy)
         Assert.False(form.BackgroundWorker1.IsBusy)
+        CloseFrmSync(form)
     End Sub
 
     'Lets the form handle its window messages (minimize comes back from the window manager) until the

@@ -24,12 +24,6 @@ Public Class FtpTests
         End If
     End Sub
 
-    Private Sub SyncOnce()
-        Dim form As FrmSync = ShowFrmSync()
-        Sync(form)
-        CloseFrmSync(form)
-    End Sub
-
     <Fact>
     Public Sub OrderFileLandsInPorderAndLeavesTheFtpServer()
         PrepareHeadOffice("000", True, False)
