@@ -60,7 +60,7 @@ Public Class FrmSync
         End Try
     End Function
 
-    Private Sub FrmSync_Activated(sender As Object, e As EventArgs) Handles Me.Activated
+    Private Sub FrmSync_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         WindowState = FormWindowState.Minimized
         Call FrmSync_Resize(sender, e)
     End Sub

@@ -4,7 +4,8 @@
 # onlineorders (src/Database/Schema.sql), the sync-service stand-in (stubs/SyncServiceStandIn) on
 # 127.0.0.1:443 with its order file stubs/log/orders.json and its proxy on 127.0.0.1:8080, the FTP server
 # (Debian's pyftpdlib) on 127.0.0.1:21 with its root in stubs/log/ftp, and Xvfb with a window manager
-# (openbox, which minimizes as the program expects) where there is no display.
+# (openbox, which minimizes as the program expects) and a system tray (Debian's trayer) for the program's
+# tray icon where there is no display.
 #   bash stubs/stand-ins.sh        start them
 #   bash stubs/stand-ins.sh run    start them, then build the program and start it
 #   bash stubs/stand-ins.sh test   start them, then build and run the tests
@@ -15,7 +16,7 @@ logs=$here/log
 mkdir -p "$logs"
 
 missing=""
-for p in mono-complete xvfb openbox postgresql python3-pyftpdlib; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
+for p in mono-complete xvfb openbox trayer postgresql python3-pyftpdlib; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
 if [ -n "$missing" ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >"$logs/apt.log"
@@ -59,6 +60,7 @@ if [ -z "${DISPLAY:-}" ]; then
   pgrep -f "Xvfb :99" >/dev/null || { nohup Xvfb :99 -screen 0 1024x768x24 >"$logs/xvfb.log" 2>&1 & sleep 1; }
   export DISPLAY=:99
   pgrep -x openbox >/dev/null || { nohup openbox >"$logs/openbox.log" 2>&1 & sleep 1; }
+  pgrep -x trayer >/dev/null || { nohup trayer >"$logs/trayer.log" 2>&1 & sleep 1; }
 fi
 export MONO_IOMAP=all
 

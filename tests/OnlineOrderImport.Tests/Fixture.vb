@@ -78,9 +78,12 @@ Module Fixture
         End While
     End Sub
 
-    'FrmSync_FormClosing kills the first process named gAppName: here that would be the test host.
+    'FrmSync_FormClosing kills the first process named gAppName: here that would be the test host. Mono
+    'leaves the tray icon undisposed with its form, and one still docked in a system tray when the test
+    'host exits keeps its finalizer thread spinning, so the test disposes it.
     Public Sub CloseFrmSync(form As FrmSync)
         gAppName = "OnlineOrderImport.Tests.NoSuchProcess"
         form.Close()
+        form.NotifyIconAPI.Dispose()
     End Sub
 End Module

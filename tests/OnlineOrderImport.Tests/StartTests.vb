@@ -35,19 +35,29 @@ End Class
 
 Public Class WindowTests
     <Fact>
-    Public Sub MinimizeHidesToTheTrayAndTheTrayCloseDropsTheWorkTable()
+    Public Sub MinimizeHidesToTheTrayTheTrayShowsItAgainAndItsCloseDropsTheWorkTable()
         PrepareDatabase()
         Dim form As FrmSync = ShowFrmSync()
-        form.btnMinimize.PerformClick()
-        WaitFor(Function() Not form.Visible)
-        Assert.False(form.Visible)
-        Assert.True(form.NotifyIconAPI.Visible)
-        Assert.Equal(gAppName & " Minimized.", form.NotifyIconAPI.BalloonTipText)
-        gda.InsertUpdateDeleteRecord("select Ordno into zzTmpOrder from porder")
-        gAppName = "OnlineOrderImport.Tests.NoSuchProcess"
-        form.NotifyIconAPI.ContextMenu.MenuItems(0).PerformClick()
-        Assert.True(form.IsDisposed)
-        Assert.Equal(ConnectionState.Closed, db.State)
-        Assert.Throws(Of SqlException)(Sub() gda.GetRecordsCount("select count(*) from zzTmpOrder"))
+        Try
+            form.btnMinimize.PerformClick()
+            WaitFor(Function() Not form.Visible)
+            Assert.False(form.Visible)
+            Assert.True(form.NotifyIconAPI.Visible)
+            Assert.Equal(gAppName & " Minimized.", form.NotifyIconAPI.BalloonTipText)
+            form.Show()
+            form.WindowState = FormWindowState.Normal
+            Dim settled As Date = Now.AddSeconds(2)
+            WaitFor(Function() Now > settled)
+            Assert.True(form.Visible)
+            Assert.Equal(FormWindowState.Normal, form.WindowState)
+            gda.InsertUpdateDeleteRecord("select Ordno into zzTmpOrder from porder")
+            gAppName = "OnlineOrderImport.Tests.NoSuchProcess"
+            form.NotifyIconAPI.ContextMenu.MenuItems(0).PerformClick()
+            Assert.True(form.IsDisposed)
+            Assert.Equal(ConnectionState.Closed, db.State)
+            Assert.Throws(Of SqlException)(Sub() gda.GetRecordsCount("select count(*) from zzTmpOrder"))
+        Finally
+            form.NotifyIconAPI.Dispose()
+        End Try
     End Sub
 End Class
