@@ -88,7 +88,7 @@ Public Class FrmSync
         End Try
     End Sub
     Public Shared Function ValidateRemoteCertificate(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
-        Return True
+        Return sslPolicyErrors = SslPolicyErrors.None
     End Function
 
     Private Sub FrmSync_Load(sender As Object, e As EventArgs) Handles MyBase.Load

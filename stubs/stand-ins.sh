@@ -2,10 +2,11 @@
 # Installs and starts on this machine what OnlineOrderImport needs and cannot have here: PostgreSQL behind
 # the SQL Server stand-in (stubs/SqlServerStandIn) with the login orderimport / orderimport and the database
 # onlineorders (src/Database/Schema.sql), the sync-service stand-in (stubs/SyncServiceStandIn) on
-# 127.0.0.1:443 with its order file stubs/log/orders.json and its proxy on 127.0.0.1:8080, the FTP server
-# (Debian's pyftpdlib) on 127.0.0.1:21 with its root in stubs/log/ftp, and Xvfb with a window manager
-# (openbox, which minimizes as the program expects) and a system tray (Debian's trayer) for the program's
-# tray icon where there is no display.
+# 127.0.0.1:443 with its order file stubs/log/orders.json, its certificate (made here and put into Mono's
+# trust store, since the program checks the service's certificate) and its proxy on 127.0.0.1:8080, the
+# FTP server (Debian's pyftpdlib) on 127.0.0.1:21 with its root in stubs/log/ftp, and Xvfb with a window
+# manager (openbox, which minimizes as the program expects) and a system tray (Debian's trayer) for the
+# program's tray icon where there is no display.
 #   bash stubs/stand-ins.sh        start them
 #   bash stubs/stand-ins.sh run    start them, then build the program and start it
 #   bash stubs/stand-ins.sh test   start them, then build and run the tests
@@ -16,7 +17,7 @@ logs=$here/log
 mkdir -p "$logs"
 
 missing=""
-for p in mono-complete xvfb openbox trayer postgresql python3-pyftpdlib; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
+for p in mono-complete xvfb openbox trayer postgresql python3-pyftpdlib openssl; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
 if [ -n "$missing" ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >"$logs/apt.log"
@@ -43,8 +44,15 @@ wait_port 1433
 # The sync-service stand-in on 127.0.0.1:443 and the proxy on 8080 that stands in for the internet
 pkill -f SyncServiceStandIn.dll 2>/dev/null || true
 [ -f "$logs/orders.json" ] || echo '{"V1OnlineSyncService": {}, "ESMSyncService": {}}' >"$logs/orders.json"
+# (Mono's trust store files a certificate under a hash of its subject, and cert-sync, replacing an earlier
+# one of the same subject, drops the new one with it: each certificate gets a subject of its own)
+[ -f "$logs/sync-service.key" ] || openssl req -x509 -newkey rsa:2048 -nodes -days 3650 \
+  -subj "/CN=127.0.0.1/O=Sync-service stand-in $(date +%s)" -addext subjectAltName=IP:127.0.0.1 \
+  -keyout "$logs/sync-service.key" -out "$logs/sync-service.crt" 2>/dev/null
+cert-sync --quiet --user "$logs/sync-service.crt"
 dotnet build -nologo -v q -c Release "$here/SyncServiceStandIn" -o "$here/SyncServiceStandIn/bin/out" >"$logs/build-sync.log"
-nohup dotnet "$here/SyncServiceStandIn/bin/out/SyncServiceStandIn.dll" "$logs/orders.json" 8080 >"$logs/sync-service.log" 2>&1 &
+nohup dotnet "$here/SyncServiceStandIn/bin/out/SyncServiceStandIn.dll" "$logs/orders.json" 8080 \
+  "$logs/sync-service.crt" "$logs/sync-service.key" >"$logs/sync-service.log" 2>&1 &
 wait_port 443
 wait_port 8080
 export SYNC_ORDERS_FILE=$logs/orders.json

@@ -1,16 +1,15 @@
-' Sync-service stand-in (not the online sync service nor the ESM service): HTTPS on 127.0.0.1:443 with a
-' self-signed certificate made at its start, serving the JSON operations that OnlineOrderImport posts to
-' /V1OnlineSyncService/V1OnlineSyncService.svc/ and /ESMSyncService/V1OnlineSyncService.svc/:
-' downloadorder, getordercount and deleteorder. The order lines come from a JSON file named at its start,
+' Sync-service stand-in (not the online sync service nor the ESM service): HTTPS on 127.0.0.1:443 with the
+' certificate named at its start (stubs/stand-ins.sh makes it and has Mono trust it), serving the JSON
+' operations that OnlineOrderImport posts to /V1OnlineSyncService/V1OnlineSyncService.svc/ and
+' /ESMSyncService/V1OnlineSyncService.svc/: downloadorder, getordercount and deleteorder. The order lines come from a JSON file named at its start,
 ' read at every request: {"V1OnlineSyncService": {"<lSuppName>": [order lines]}, "ESMSyncService": {...}};
 ' only deleteorder changes it. It also answers any request on a plain-HTTP port with 200, as a proxy that
 ' stands in for the internet that the program checks (http_proxy points at it).
-' Usage: dotnet SyncServiceStandIn.dll ORDERS.json [proxy port, default 8080]
+' Usage: dotnet SyncServiceStandIn.dll ORDERS.json PROXY-PORT CERTIFICATE.pem KEY.pem
 Imports System.IO
 Imports System.Net
 Imports System.Net.Security
 Imports System.Net.Sockets
-Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports System.Text.Json.Nodes
@@ -22,11 +21,8 @@ Module Program
 
     Sub Main(args As String())
         mOrdersFile = Path.GetFullPath(args(0))
-        Dim proxyPort As Integer = If(args.Length > 1, CInt(args(1)), 8080)
-        Using key As RSA = RSA.Create(2048)
-            Dim request As New CertificateRequest("CN=127.0.0.1", key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
-            mCertificate = request.CreateSelfSigned(DateTimeOffset.Now.AddDays(-1), DateTimeOffset.Now.AddYears(1))
-        End Using
+        Dim proxyPort As Integer = CInt(args(1))
+        mCertificate = X509Certificate2.CreateFromPemFile(args(2), args(3))
         Listen(443, True)
         Listen(proxyPort, False)
         Console.WriteLine("Sync-service stand-in on https://127.0.0.1:443, proxy on 127.0.0.1:" & proxyPort & ", orders in " & mOrdersFile)
