@@ -82,7 +82,7 @@ Public Class FrmSync
         Try
             Dim a() As Process = Process.GetProcessesByName(gAppName)
             If a.Length > 0 Then
-                a(0).Kill()
+                Process.GetCurrentProcess().Kill()
             End If
         Catch ex As Exception
         End Try
@@ -106,6 +106,7 @@ Public Class FrmSync
             Dim a() As Process = Process.GetProcessesByName(gAppName)
             If a.Length > 1 Then
                 Me.Close()
+                Exit Sub
             End If
         Catch ex As Exception
         End Try
@@ -348,7 +349,8 @@ Start:
                                     Catch ex As Exception
                                         If Not IsDBNull(lSqlTrn) Then
                                             Call CreateTextFile("Errlog_OrderTransaction.txt", ex.Message)
-                                            lSqlTrn.Rollback()
+                                            If lSqlTrn IsNot Nothing Then lSqlTrn.Rollback()
+                                            lSqlTrn = Nothing
                                             mStrsql = "delete from zzTmpOrder where Porderno=" & dt.Rows(i).Item("Porderno").ToString & " and acno=" & dt.Rows(i).Item("acno").ToString & " and Sman=" & dt.Rows(i).Item("sman").ToString
                                             Call gda.InsertUpdateDeleteRecord(mStrsql)
                                         End If
@@ -362,6 +364,8 @@ Start:
                     End If
                 Catch ex As Exception
                     Call CreateTextFile("Errlog_Order2.txt", ex.Message)
+                    'Only the orders that reached porder are deleted from the server below; the rest stay there.
+                    Call gda.InsertUpdateDeleteRecord("delete from zzTmpOrder where not exists (select ordno from porder p where p.uid = zzTmpOrder.uid and p.Porderno = zzTmpOrder.Porderno and p.itemc = zzTmpOrder.itemc and p.acno = zzTmpOrder.acno and p.odt = zzTmpOrder.odt)")
                 End Try
 
 
@@ -499,7 +503,7 @@ Start:
                         gda.InsertUpdateDeleteRecord(mStrsql, lTrn)
                         lTrn.Commit()
                     Catch ex As Exception
-                        If Not IsDBNull(lTrn) Then lTrn.Rollback()
+                        If lTrn IsNot Nothing Then lTrn.Rollback()
                     End Try
                 Next
                 mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) " &
@@ -608,6 +612,11 @@ Start:
                     sr.Close()
                 End Try
             End Using
+        Catch ex As System.Net.WebException When ex.Response Is Nothing
+            'No answer at all (a timeout or a lost connection): no status, and nothing left of an earlier answer.
+            mStatusCode = 0
+            mResError = True
+            mStrResponse = ex.Message
         Catch ex As System.Net.WebException
             mStatusCode = CType(ex.Response, HttpWebResponse).StatusCode
             mResError = True
@@ -646,6 +655,7 @@ Start:
                 If gESMCode <> dr!mValue Then
                     CreateTextFile("Errlog_InvalidESMName.txt", dr!mValue.ToString & " " & gESMCode)
                     gESMCode = ""
+                    dr.Close()
                     GoTo Exitesm
                 End If
             End If
@@ -740,6 +750,7 @@ Exitesm:
         mStrsql = "Select name,code,serieslock,wrtype,ftpfolder,InvExport,email From Acm Where Slcd='GL' and Code=" & lAcno
         dr = gda.GetRecords(mStrsql)
         If Not dr.HasRows Then
+            dr.Close()
             Exit Sub
         Else
             dr.Close()
@@ -918,6 +929,8 @@ Error1:
                 End If
             End If
         End While
+        mreader.Close()
+        response.Close()
         [Switch](True)
         '**FTP PART ENDED HERE.
     End Sub
@@ -962,7 +975,7 @@ Error1:
         Dim mStr, t As String
         Dim mItname As String, mSupplier As Long
         On Error GoTo Error1
-        Dim LastBillDate As Date, dr1 As SqlClient.SqlDataReader
+        Dim LastBillDate As Date, dr1 As SqlClient.SqlDataReader, lTrn As SqlClient.SqlTransaction
         dr1 = gda.GetRecords("select DATEADD(day,1,Dayenddate) as dt from info")
         If dr1.HasRows Then
             dr1.Read()
@@ -970,9 +983,10 @@ Error1:
         End If
         dr1.Close()
         objReader = My.Computer.FileSystem.OpenTextFileReader(mFilePath)
+        lTrn = db.BeginTransaction
         While objReader.EndOfStream = False
             mStr = objReader.ReadLine
-            If mStr = "" Then mStr = objReader.ReadLine
+            If mStr = "" Then Continue While
             mStr = Replace(mStr, "'", "`")
             n = 1
             m = InStr(n, mStr, "|", CompareMethod.Text)
@@ -1002,11 +1016,13 @@ Error1:
             m = InStr(n, mStr, "|", CompareMethod.Text)
             t = Trim(Mid(mStr, n, m - n))
             mRate = Val(t)
-            mStr = "insert into porder(acno,slcd,itemc,porderno,orderdt,ordno,odt,qty,fqty,Tag,uid) " & _
+            mStr = "insert into porder(acno,slcd,itemc,porderno,orderdt,ordno,odt,qty,rate,Tag,uid) " & _
                       " values(" & lAcno & ",'GL'," & mItemc & "," & mSrlno & ", '" & Format(CDate(mOdt), "dd-MMM-yy") & "'," & _
                               lMaxOrdno & ",'" & Format(Now, "dd-MMM-yy") & "', " & Val(mQty) & "," & Val(mRate) & ",'N','FTP')"
-            gda.InsertUpdateDeleteRecord(mStr)
+            gda.InsertUpdateDeleteRecord(mStr, lTrn)
         End While
+        lTrn.Commit()
+        lTrn = Nothing
         objReader.Close()
         objReader = Nothing
         dr1 = gda.GetRecords("select * from Pordercount with (nolock) where Ordno=" & lMaxOrdno & " and Ordtype='FTP' and Tag='N' and Sman=" & lSman & " and Odt='" & Format(CDate(mOdt), "dd-MMM-yy") & "'")
@@ -1020,7 +1036,12 @@ Error1:
         Select Case Err.Number
             Case -2147217865
                 Resume Next
-            Case Else : MsgBox(Err.Number & " " & Err.Description)
+            Case Else
+                'The file's lines leave porder again and its copy here goes, so that the order stays on the FTP server.
+                If lTrn IsNot Nothing Then lTrn.Rollback()
+                If objReader IsNot Nothing Then objReader.Close()
+                File.Delete(mFilePath)
+                MsgBox(Err.Number & " " & Err.Description)
         End Select
     End Sub
     Private Sub DownloadFile(ByVal CurrFilename As String)
@@ -1056,6 +1077,9 @@ Error1:
             response.Close()
             request.Abort()
         Catch ex As Exception
+            'A file that came only in part is not kept for the import.
+            If fstream IsNot Nothing Then fstream.Close() : File.Delete(gFtplocalFolderPath & CurrFilename)
+            If response IsNot Nothing Then response.Close()
             MsgBox(ex.Message)
         End Try
     End Sub
@@ -1065,9 +1089,10 @@ Error1:
             request.Credentials = New NetworkCredential(gFtpusername, gFtppassword)
             request.Method = WebRequestMethods.Ftp.DeleteFile
             Dim response As FtpWebResponse = DirectCast(request.GetResponse(), FtpWebResponse)
+            response.Close()
         Catch ex As WebException
             Dim response As FtpWebResponse = ex.Response
-            If (response.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable) Then
+            If (response IsNot Nothing AndAlso response.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable) Then
                 'Does not exist
             Else
                 MsgBox(ex.Message)
@@ -1078,6 +1103,8 @@ Error1:
         Dim lFiles As String
         Dim gUri As String = gFtpurl & gFtpFolderPathBT
         Dim mfilename() As String
+        'Made by the first export; until then there is nothing to upload.
+        Directory.CreateDirectory(gFtplocalFolderPathBT)
         mfilename = Directory.GetFiles(gFtplocalFolderPathBT)
         TimerAPI.Interval = mInterval
 
@@ -1122,10 +1149,10 @@ Error1:
             request.KeepAlive = True
             request.UseBinary = True
             request.Method = WebRequestMethods.Ftp.MakeDirectory
-            request.GetResponse()
+            request.GetResponse().Close()
         Catch ex As WebException
             Dim response As FtpWebResponse = ex.Response
-            If (response.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable) Then
+            If (response IsNot Nothing AndAlso response.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable) Then
             End If
         End Try
     End Sub
@@ -1291,7 +1318,8 @@ Error1:
                                     Catch ex As Exception
                                         If Not IsDBNull(lSqlTrn) Then
                                             Call CreateTextFile("Errlog_ESMOrderTransaction.txt", ex.Message)
-                                            lSqlTrn.Rollback()
+                                            If lSqlTrn IsNot Nothing Then lSqlTrn.Rollback()
+                                            lSqlTrn = Nothing
                                             mStrsql = "delete from zzTmpESMOrder where Porderno=" & dt.Rows(i).Item("Porderno").ToString & " and acno=" & dt.Rows(i).Item("acno").ToString & " and Sman=" & dt.Rows(i).Item("sman").ToString
                                             Call gda.InsertUpdateDeleteRecord(mStrsql)
                                         End If
@@ -1305,6 +1333,8 @@ Error1:
                     End If
                 Catch ex As Exception
                     Call CreateTextFile("Errlog_ESMOrder2.txt", ex.Message)
+                    'Only the orders that reached porder are deleted from the server below; the rest stay there.
+                    Call gda.InsertUpdateDeleteRecord("delete from zzTmpESMOrder where not exists (select ordno from porder p where p.uid = zzTmpESMOrder.uid and p.Porderno = zzTmpESMOrder.Porderno and p.itemc = zzTmpESMOrder.itemc and p.acno = zzTmpESMOrder.acno and p.odt = zzTmpESMOrder.odt)")
                 End Try
 
 

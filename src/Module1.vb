@@ -73,6 +73,7 @@ Err_Handler:
         Catch ex As FileNotFoundException
 
         Catch ex As Exception
+            If sr IsNot Nothing Then sr.Close()
             MsgBox(ex.Message.ToString())
         End Try
     End Sub
@@ -109,6 +110,7 @@ Err_Handler:
             Case 53
                 Exit Sub
             Case Else
+                If sr IsNot Nothing Then sr.Close()
                 MsgBox(Err.Number & " " & Err.Description)
         End Select
     End Sub

@@ -2,7 +2,8 @@ Imports System.IO
 
 Public Class FtpTests
     'Head office (branch code 000) with the branch B01 as a GL account, its items, and an order file from
-    'that branch on the FTP server: wrtype at characters 4 to 6, the order number from character 15.
+    'that branch on the FTP server: wrtype at characters 4 to 6, the order number from character 15; its
+    'lines: name|supplier|order number|date|item|quantity|rate|, the last one followed by a blank line.
     Private Const OrderFile As String = "ORDB01_261214_5.txt"
     Private ReadOnly BTFile As String = Path.Combine(FtpRoot, "BT", "BT_000_B01_000000301_000000055.txt")
 
@@ -13,7 +14,7 @@ Public Class FtpTests
         gda.InsertUpdateDeleteRecord("insert into item (code, name) values (5001, 'Item A'), (5002, 'Item B')")
         If withOrderFile Then
             File.WriteAllText(Path.Combine(FtpRoot, "Orders", OrderFile),
-                "Item A|0|5|2026-12-14|5001|4|4.5|" & vbCrLf & "Item B|0|5|2026-12-14|5002|2|3|" & vbCrLf)
+                "Item A|0|5|2026-12-14|5001|4|4.5|" & vbCrLf & "Item B|0|5|2026-12-14|5002|2|3|" & vbCrLf & vbCrLf)
         End If
         If withSale Then
             gda.InsertUpdateDeleteRecord("insert into billtrackmst (Srl, AlterCode) values (7, 'DO')")
@@ -27,8 +28,11 @@ Public Class FtpTests
     <Fact>
     Public Sub OrderFileLandsInPorderAndLeavesTheFtpServer()
         PrepareHeadOffice("000", True, False)
+        If Directory.Exists(Application.StartupPath & "\DataTransfers") Then Directory.Delete(Application.StartupPath & "\DataTransfers", True)
         SyncOnce()
+        Assert.True(File.Exists(Path.Combine(ErrLogPath, "BTUploadFinish.txt")))
         Assert.Equal(2, Rows("select * from porder where Ordno = 42 and PorderNo = 5 and Acno = 301 and Slcd = 'GL' and Uid = 'FTP'"))
+        Assert.Equal(1, Rows("select * from porder where Itemc = 5001 and Qty = 4 and rate = 4.5 and FQty = 0"))
         Assert.Equal(1, Rows("select * from PorderCount where OrdNo = 42 and Acno = 301 and SMan = 2 and Ordtype = 'FTP' and CustOrdNo = '5'"))
         Assert.False(File.Exists(Path.Combine(FtpRoot, "Orders", OrderFile)))
         Assert.False(File.Exists(Path.Combine(Application.StartupPath, OrderFile)))
