@@ -1,10 +1,11 @@
 ' Sync-service stand-in (not the online sync service nor the ESM service): HTTPS on 127.0.0.1:443 with the
 ' certificate named at its start (stubs/stand-ins.sh makes it and has Mono trust it), serving the JSON
 ' operations that OnlineOrderImport posts to /V1OnlineSyncService/V1OnlineSyncService.svc/ and
-' /ESMSyncService/V1OnlineSyncService.svc/: downloadorder, getordercount and deleteorder. The order lines come from a JSON file named at its start,
-' read at every request: {"V1OnlineSyncService": {"<lSuppName>": [order lines]}, "ESMSyncService": {...}};
-' only deleteorder changes it. It also answers any request on a plain-HTTP port with 200, as a proxy that
-' stands in for the internet that the program checks (http_proxy points at it).
+' /ESMSyncService/V1OnlineSyncService.svc/: downloadorder, getordercount and deleteorder. The order lines
+' come from a JSON file named at its start, read at every request:
+' {"V1OnlineSyncService": {"<lSuppName>": [order lines]}, "ESMSyncService": {...}}; only deleteorder
+' changes it. It also answers any request on a plain-HTTP port with 200, as a proxy that stands in for the
+' internet that the program checks (http_proxy points at it).
 ' Usage: dotnet SyncServiceStandIn.dll ORDERS.json PROXY-PORT CERTIFICATE.pem KEY.pem
 Imports System.IO
 Imports System.Net

@@ -78,9 +78,9 @@ Module Fixture
         End While
     End Sub
 
-    'FrmSync_FormClosing kills its own process while one named gAppName runs: here that is the test host. Mono
-    'leaves the tray icon undisposed with its form, and one still docked in a system tray when the test
-    'host exits keeps its finalizer thread spinning, so the test disposes it.
+    'FrmSync_FormClosing kills its own process while one named gAppName runs: here that is the test host.
+    'Mono leaves the tray icon undisposed with its form, and one still docked in a system tray when the
+    'test host exits keeps its finalizer thread spinning, so the test disposes it.
     Public Sub CloseFrmSync(form As FrmSync)
         gAppName = "OnlineOrderImport.Tests.NoSuchProcess"
         form.Close()
