@@ -236,7 +236,7 @@ Start:
             If dr.HasRows Then
                 dr.Read()
                 If dr.Item("dt") < "01-Jan-2015" Then
-                    lOdt = Format(Now, "dd-MMM-yy")
+                    lOdt = Format(Now, DateFormat)
                 Else
                     lOdt = dr.Item("dt")
                 End If
@@ -262,7 +262,7 @@ Start:
                 gda.InsertUpdateDeleteRecord("alter table zzTmpOrder add Sman int not null default 0")
                 BackgroundWorker1.ReportProgress(jArray.Count)
                 For i = 0 To jArray.Count - 1
-                    lOrderDt = Format(CType(jArray(i).SelectToken("OrderDt"), Date), "dd-MMM-yy")
+                    lOrderDt = Format(CType(jArray(i).SelectToken("OrderDt"), Date), DateFormat)
                     mOrdno = CType(jArray(i).SelectToken("OrderNo"), Integer)
                     mSlcd = CType(jArray(i).SelectToken("Slcd"), String)
                     mAcno = CType(jArray(i).SelectToken("Acno"), Long)
@@ -340,7 +340,7 @@ Start:
                                         Next
                                         mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) " &
                                                 "values(" & mPorderno & ",'" & dt2.Rows(0).Item("odt") & "'," & dt2.Rows(0).Item("acno") & "," & dt2.Rows(0).Item("sman") & ",'N','" & Replace(dt2.Rows(0).Item("uid").ToString, "'", "''") &
-                                                "','" & Format(Now, "hh:mm tt") & "','" & dt2.Rows(0).Item("Porderno") & "','" & Format(lOdt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
+                                                "','" & Format(Now, "hh:mm tt") & "','" & dt2.Rows(0).Item("Porderno") & "','" & Format(lOdt, DateFormat) & "','" & Format(Now, DateFormat) & "')"
                                         Call gda.InsertUpdateDeleteRecord(mStrsql, lSqlTrn)
                                         dt1 = Nothing
                                         dt2 = Nothing
@@ -436,7 +436,7 @@ Start:
             If dr1.HasRows Then
                 dr1.Read()
                 If dr1.Item("dt") < "01-Jan-2015" Then
-                    lOdt = Format(Now, "dd-MMM-yy")
+                    lOdt = Format(Now, DateFormat)
                 Else
                     lOdt = dr1.Item("dt")
                 End If
@@ -457,7 +457,7 @@ Start:
                     If mOrdno <> Convert.ToInt32(jArray.Item(i).SelectToken("OrderNo")) And mOrdno <> 0 Or mAcno <> Convert.ToInt32(jArray.Item(i).SelectToken("Acno")) And mAcno <> 0 Then
                         mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) " &
                                 "values(" & mPorderno & ",'" & lOrderDt & "'," & mAcno & "," & Convert.ToInt32(mSmanid) & ",'N','" & Replace(jUID, "'", "''") &
-                                "','" & Format(Now, "hh:mm tt") & "','" & mOrdno & "','" & Format(lOdt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
+                                "','" & Format(Now, "hh:mm tt") & "','" & mOrdno & "','" & Format(lOdt, DateFormat) & "','" & Format(Now, DateFormat) & "')"
                         Call gda.InsertUpdateDeleteRecord(mStrsql)
                         mJsonStr = "{""lSuppName"":""" & gBranchName & """,""lOrdno"": """ & mOrdno.ToString & """,""lSman"": """ & mSmanid & """,""lAcno"": """ & mAcno.ToString & """}"
                         mStrResponse = methodRequest(mUrlDeleteOrder, mJsonStr, "POST")
@@ -465,7 +465,7 @@ Start:
                             Call CreateTextFile("Errlog_Order3.txt", mStrResponse & " " & mStatusCode)
                         End If
                     End If
-                    lOrderDt = Format(CType(jArray.Item(i).SelectToken("OrderDt"), Date), "dd-MMM-yy")
+                    lOrderDt = Format(CType(jArray.Item(i).SelectToken("OrderDt"), Date), DateFormat)
                     mOrdno = CType(jArray.Item(i).SelectToken("OrderNo"), Integer)
                     mSlcd = CType(jArray.Item(i).SelectToken("Slcd"), String)
                     mAcno = CType(jArray.Item(i).SelectToken("Acno"), Long)
@@ -508,7 +508,7 @@ Start:
                 Next
                 mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) " &
                         "values(" & mPorderno & ",'" & lOrderDt & "'," & mAcno & "," & Convert.ToInt32(mSmanid) & ",'N','" & Replace(jUID, "'", "''") &
-                        "','" & Format(Now, "hh:mm tt") & "','" & mOrdno & "','" & Format(lOdt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
+                        "','" & Format(Now, "hh:mm tt") & "','" & mOrdno & "','" & Format(lOdt, DateFormat) & "','" & Format(Now, DateFormat) & "')"
                 Call gda.InsertUpdateDeleteRecord(mStrsql)
                 mJsonStr = "{""lSuppName"":""" & gBranchName & """,""lOrdno"": """ & mOrdno.ToString & """,""lSman"": """ & mSmanid & """,""lAcno"": """ & mAcno.ToString & """}"
                 mStrResponse = methodRequest(mUrlDeleteOrder, mJsonStr, "POST")
@@ -762,7 +762,7 @@ Exitesm:
         Call PickBillDetails(lVtype, lVdt, lVno)
         Call ExportTrfNoteFile(mPath, mTableName, "TEMP")
         Call gda.InsertUpdateDeleteRecord("drop table " & mTableName)
-        Call gda.InsertUpdateDeleteRecord("update salepurchase1 set LrNo = '##' where vtyp = '" & lVtype & "' and vdt = '" & Format(lVdt, "dd-MMM-yy") & "' and vno = " & lVno & " and acno = " & lAcno)
+        Call gda.InsertUpdateDeleteRecord("update salepurchase1 set LrNo = '##' where vtyp = '" & lVtype & "' and vdt = '" & Format(lVdt, DateFormat) & "' and vno = " & lVno & " and acno = " & lAcno)
         Exit Sub
 Error1:
         Select Case Err.Number
@@ -829,8 +829,8 @@ Err1:
         Dim dr1 As SqlClient.SqlDataReader
         On Error GoTo Error1
         ldys = FinancialYear(lVdt)
-        lfdt = Format(CDate("01-Apr-" & ldys), "dd-MMM-yy")
-        lTdt = Format(CDate("31-Mar-" & ldys + 1), "dd-MMM-yy")
+        lfdt = Format(CDate("01-Apr-" & ldys), DateFormat)
+        lTdt = Format(CDate("31-Mar-" & ldys + 1), DateFormat)
         ldymStr = "N"
         mStrsql = "select acm.disonexcise,acm.disonTsr,acm.status,salepurchase1.slcd,salepurchase1.AdnlScPer,salepurchase1.type,wost,salepurchase1.vno,case when acno=-1 or salepurchase1.status='P' then salepurchase1.narr1 else  acm.name end as custname,case when acno=-1 or salepurchase1.status='P' then salepurchase1.narr2 else address end,case when acno=-1 or salepurchase1.status='P' then salepurchase1.narr3 else address1 end,Salepurchase1.TaxRetInv,  case when acno<>-1 then acm.altercode else 'CS' end as Custaltercode,Salepurchase1.disP,Salepurchase1.Disamt,  Salepurchase1.Amt,salepurchase1.status,salepurchase1.acno,drcode,draltercode,drname,ouid,uid,mtime,vdt,amtrecd,  salepurchase1.sman,salepurchase1.area,salepurchase1.route,salepurchase1.mday,salepurchase1.localcent,salepurchase1.Codecent,CCNumber,ToTax,ToTaxAmt,PNL1,PNL2,PNLDT,salepurchase1.PNLCAT, salepurchase1.CentTaxP,Duedate,salepurchase1.sbtype,personalmsg,Salepurchase1.scmDec,schemetype,Ordnoreq,salewost,salepurchase1.amt01,amt02,amt03,taxamt,rndamt,salepurchase1.CreditCardNo,InvLessAmt,InvAddAmt,Dis1,Dis2,Dis3,Dis4,Dis5,acm.status as mStatus,salepurchase1.Ward,  Vat4,Vat4Amt,Vat12,Vat12Amt,Vatfree,VatFreeAmt,Vat10,Vat10Amt,Vat20,Vat20Amt,salepurchase1.inclusive as BillInclusive,salepurchase1.ordno from salepurchase1 left join acm on (acm.code = salepurchase1.acno) and (acm.slcd= salepurchase1.slcd) where  vtyp='" & lVtype & "' and salepurchase1.vno = " & lVno & "  and vdt >= '" & lfdt & "' and vdt<= '" & lTdt & "'"
 
@@ -850,7 +850,7 @@ Err1:
             End With
         End If
         dr1.Close()
-        mStrsql = "select sp2.*,it.compname,it.location,it.barcode,it.name,it.Pic as pack,it.clqty,fifo.srate, fifo.wsrate,fifo.splrate,fifo.mrp as FifoMrp,fifo.scm1 as SScm1,fifo.scm2 as Sscm2,it.expiry as Itexp,It.Add_sc,It.SconMrp,It.itCase,It.Box, it.Inclusive from salepurchase2 sp2,item it,fifo  where sp2.itemc = it.code  and sp2.vno = " & lVno & " and  sp2.vdt = '" & Format(lVdt, "dd-MMM-yy") & "' and sp2.vtype='" & lVtype & "' and sp2.psrlno=fifo.psrlno order by srlno"
+        mStrsql = "select sp2.*,it.compname,it.location,it.barcode,it.name,it.Pic as pack,it.clqty,fifo.srate, fifo.wsrate,fifo.splrate,fifo.mrp as FifoMrp,fifo.scm1 as SScm1,fifo.scm2 as Sscm2,it.expiry as Itexp,It.Add_sc,It.SconMrp,It.itCase,It.Box, it.Inclusive from salepurchase2 sp2,item it,fifo  where sp2.itemc = it.code  and sp2.vno = " & lVno & " and  sp2.vdt = '" & Format(lVdt, DateFormat) & "' and sp2.vtype='" & lVtype & "' and sp2.psrlno=fifo.psrlno order by srlno"
         dr1 = gda.GetRecords(mStrsql)
         j = 1
         If dr1.HasRows Then
@@ -868,14 +868,14 @@ Err1:
                             "fulltaxrate,fulltaxamt,mode,halfp,inout,mstexp,purtrf,splrate,mrp,sscm1,sscm2,Gdn,FqtyRemarks,LessAmt,ScmDec,lrno,compnm,location,refvtype,refvdt,refvno,chlnSrlno,chlnqty,chlnfqty,oldqty,oldfqty,Panel,SconMrp," &
                             "localcent,codecent,centtaxp,ItCase,ItBox,TransNo,itemc,porderno,AdnlVat,Addamt,scmper,scmperamt,vatonsrate,inc) " &
                             " values ('##'," &
-                            j & "," & j & ",'" & IIf(dr1.Item("barcode") = "", "---", dr1.Item("barcode")) & "','" & dr1.Item("Name") & "','" & dr1.Item("pack") & "','" & Format(lVdt, "dd-MMM-yy") & "','BT','" & Format(lVdt, "dd-MMM-yy") & "'," & lVno & "," & dr1.Item("Psrlno") & ",'" & dr1.Item("Expiry") & "','" & dr1.Item("Vno") & "', " &
+                            j & "," & j & ",'" & IIf(dr1.Item("barcode") = "", "---", dr1.Item("barcode")) & "','" & dr1.Item("Name") & "','" & dr1.Item("pack") & "','" & Format(lVdt, DateFormat) & "','BT','" & Format(lVdt, DateFormat) & "'," & lVno & "," & dr1.Item("Psrlno") & ",'" & dr1.Item("Expiry") & "','" & dr1.Item("Vno") & "', " &
                             dr1.Item("qty") / dr1.Item("Unit") & "," & dr1.Item("fqty") / dr1.Item("Unit") & "," & " " & dr1.Item("Unit") & "," & dr1.Item("Excise") & "," & dr1.Item("tsr") & "," & dr1.Item("Psc") & "," & dr1.Item("scamt") & "," & dr1.Item("sc") & "," & dr1.Item("NtRate") & "," & dr1.Item("WsRate") & "," &
                             dr1.Item("SRate") & ",'SL',0,'" & dr1.Item("Batch1") & "'," & dr1.Item("Pstype") & "," & dr1.Item("Tax") & "," & IIf(lLocalCent = "C", 0, dr1.Item("taxamt")) & "," & dr1.Item("dis") & "," & dr1.Item("disamt") & "," &
                             Format(dr1.Item("qty") * dr1.Item("FtRate") - dr1.Item("disamt") - dr1.Item("Hsamt") - dr1.Item("LessAmt"), "#0.00") & "," & Format(dr1.Item("qty") * dr1.Item("NtRate"), "#0.00") & "," &
                             dr1.Item("scm1") & "," & dr1.Item("scm2") & "," & dr1.Item("Hsamt") & "," & " '" & lDisonExcise & "','" & lDisontsr & "','" & lSchemeType & "'," & dr1.Item("CLQty") & "," & dr1.Item("FtRate") & "," &
                             Format(dr1.Item("qty") * dr1.Item("FtRate"), "#0.00") & ",'A'," & dr1.Item("HalfP") & ",'I','" & dr1.Item("itexp") & "','" & ldymStr & "'," & IIf(IsDBNull(dr1.Item("SplRate")), 0, dr1.Item("SplRate")) & "," &
                             dr1.Item("FifoMrp") & "," & IIf(IsDBNull(dr1.Item("Sscm1")), 0, dr1.Item("Sscm1")) & "," & IIf(IsDBNull(dr1.Item("sscm2")), 0, dr1.Item("sscm2")) & ",'" & dr1.Item("Gdn") & "','" & dr1.Item("FqtyRemarks") & "'," & dr1.Item("LessAmt") & ",'" & lScmDec &
-                            "',' ','" & dr1.Item("compname") & "','" & dr1.Item("Location") & "','','" & Format(lVdt, "dd-MMM-yy") & "',0 ," & " " & IIf(IsDBNull(dr1.Item("chlnSrlno")), 0, dr1.Item("chlnSrlno")) & ",0,0," & dr1.Item("qty") & "," & dr1.Item("fqty") & ",'" & dr1.Item("add_sc") & "'," & IIf(IsDBNull(dr1.Item("SconMrp")), 0, dr1.Item("SconMrp")) & ",'" & lLocalCent & "'," & lCodeCent & "," & lCentTaxP & "," &
+                            "',' ','" & dr1.Item("compname") & "','" & dr1.Item("Location") & "','','" & Format(lVdt, DateFormat) & "',0 ," & " " & IIf(IsDBNull(dr1.Item("chlnSrlno")), 0, dr1.Item("chlnSrlno")) & ",0,0," & dr1.Item("qty") & "," & dr1.Item("fqty") & ",'" & dr1.Item("add_sc") & "'," & IIf(IsDBNull(dr1.Item("SconMrp")), 0, dr1.Item("SconMrp")) & ",'" & lLocalCent & "'," & lCodeCent & "," & lCentTaxP & "," &
                             IIf(IsDBNull(dr1.Item("ItCase")), 0, dr1.Item("ItCase")) & "," & dr1.Item("box") & ",1," & dr1.Item("Itemc") & "," & IIf(IsDBNull(dr1.Item("pOrderNo")), 0, dr1.Item("pOrderNo")) & "," & lslstax & ",0," & dr1.Item("ScmPer") & "," & dr1.Item("scmperamt") & ",'" & dr1.Item("vatonsrate") & "','" & dr1.Item("Inclusive") & "')"
 
                 Call gda.InsertUpdateDeleteRecord(mStrsql)
@@ -1003,7 +1003,7 @@ Error1:
             n = m + 1
             m = InStr(n, mStr, "|", CompareMethod.Text)
             t = Trim(Mid(mStr, n, m - n))
-            mOdt = Format(CDate(t), "dd-MMM-yy")
+            mOdt = Format(CDate(t), DateFormat)
             n = m + 1
             m = InStr(n, mStr, "|", CompareMethod.Text)
             t = Trim(Mid(mStr, n, m - n))
@@ -1017,17 +1017,17 @@ Error1:
             t = Trim(Mid(mStr, n, m - n))
             mRate = Val(t)
             mStr = "insert into porder(acno,slcd,itemc,porderno,orderdt,ordno,odt,qty,rate,Tag,uid) " & _
-                      " values(" & lAcno & ",'GL'," & mItemc & "," & mSrlno & ", '" & Format(CDate(mOdt), "dd-MMM-yy") & "'," & _
-                              lMaxOrdno & ",'" & Format(Now, "dd-MMM-yy") & "', " & Val(mQty) & "," & Val(mRate) & ",'N','FTP')"
+                      " values(" & lAcno & ",'GL'," & mItemc & "," & mSrlno & ", '" & Format(CDate(mOdt), DateFormat) & "'," & _
+                              lMaxOrdno & ",'" & Format(Now, DateFormat) & "', " & Val(mQty) & "," & Val(mRate) & ",'N','FTP')"
             gda.InsertUpdateDeleteRecord(mStr, lTrn)
         End While
         lTrn.Commit()
         lTrn = Nothing
         objReader.Close()
         objReader = Nothing
-        dr1 = gda.GetRecords("select * from Pordercount with (nolock) where Ordno=" & lMaxOrdno & " and Ordtype='FTP' and Tag='N' and Sman=" & lSman & " and Odt='" & Format(CDate(mOdt), "dd-MMM-yy") & "'")
+        dr1 = gda.GetRecords("select * from Pordercount with (nolock) where Ordno=" & lMaxOrdno & " and Ordtype='FTP' and Tag='N' and Sman=" & lSman & " and Odt='" & Format(CDate(mOdt), DateFormat) & "'")
         If Not dr1.HasRows Then
-            mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) values(" & lMaxOrdno & ",'" & Format(CDate(mOdt), "dd-MMM-yy") & "'," & lAcno & "," & lSman & ",'N','FTP','" & Format(Now, "hh:mm tt") & "','" & mSrlno & "','" & Format(LastBillDate, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
+            mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) values(" & lMaxOrdno & ",'" & Format(CDate(mOdt), DateFormat) & "'," & lAcno & "," & lSman & ",'N','FTP','" & Format(Now, "hh:mm tt") & "','" & mSrlno & "','" & Format(LastBillDate, DateFormat) & "','" & Format(Now, DateFormat) & "')"
             Call gda.InsertUpdateDeleteRecord(mStrsql)
         End If
         dr1.Close()
@@ -1209,7 +1209,7 @@ Error1:
             If dr.HasRows Then
                 dr.Read()
                 If dr.Item("dt") < "01-Jan-2015" Then
-                    lOdt = Format(Now, "dd-MMM-yy")
+                    lOdt = Format(Now, DateFormat)
                 Else
                     lOdt = dr.Item("dt")
                 End If
@@ -1235,7 +1235,7 @@ Error1:
                 gda.InsertUpdateDeleteRecord("alter table zzTmpESMOrder add Sman int not null default 0")
                 BackgroundWorker1.ReportProgress(jArray.Count)
                 For i = 0 To jArray.Count - 1
-                    lOrderDt = Format(CType(jArray(i).SelectToken("OrderDt"), Date), "dd-MMM-yy")
+                    lOrderDt = Format(CType(jArray(i).SelectToken("OrderDt"), Date), DateFormat)
                     mOrdno = CType(jArray(i).SelectToken("OrderNo"), Integer)
                     mSlcd = CType(jArray(i).SelectToken("Slcd"), String)
                     mAcno = CType(jArray(i).SelectToken("Acno"), Long)
@@ -1309,7 +1309,7 @@ Error1:
                                         Next
                                         mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) " &
                                                 "values(" & mPorderno & ",'" & dt2.Rows(0).Item("odt") & "'," & dt2.Rows(0).Item("acno") & "," & dt2.Rows(0).Item("sman") & ",'N','" & Replace(dt2.Rows(0).Item("uid").ToString, "'", "''") &
-                                                "','" & Format(Now, "hh:mm tt") & "','" & dt2.Rows(0).Item("Porderno") & "','" & Format(lOdt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
+                                                "','" & Format(Now, "hh:mm tt") & "','" & dt2.Rows(0).Item("Porderno") & "','" & Format(lOdt, DateFormat) & "','" & Format(Now, DateFormat) & "')"
                                         Call gda.InsertUpdateDeleteRecord(mStrsql, lSqlTrn)
                                         dt1 = Nothing
                                         dt2 = Nothing
