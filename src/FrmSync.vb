@@ -640,7 +640,6 @@ Start:
         Dim dr As SqlDataReader
         Dim lBranchCode As String = ""
         Dim lSyncName As String = ""
-        Dim bol As Boolean
         TimerAPI.Enabled = False
         dr = gda.GetRecords("select SyncName from control")
         If dr.HasRows Then
@@ -682,9 +681,7 @@ Exitesm:
                 dr.Close()
 
                 If lBranchCode = "000" Or lBranchCode = "U00" Then
-                    bol = CheckFTP_Detail()
-
-                    If bol = True Then
+                    If CheckFTP_Detail() Then
                         Call DownloadOrderFromFTP()
 
                         Call CreateTextFile("BTUploadStart.txt", "")
@@ -744,7 +741,7 @@ Exitesm:
     End Sub
     
     Public Sub ExportBranchTrfNote_Combine(ByVal lAcno As Long, ByVal lVtype As String, ByVal lVdt As Date, ByVal lVno As Long, ByVal lPath As String)
-        Dim mPath As String, dr As SqlDataReader
+        Dim dr As SqlDataReader
         On Error GoTo Error1
         lPath = Trim(lPath)
         mStrsql = "Select name,code,serieslock,wrtype,ftpfolder,InvExport,email From Acm Where Slcd='GL' and Code=" & lAcno
@@ -755,12 +752,11 @@ Exitesm:
         Else
             dr.Close()
         End If
-        mPath = lPath
         Call gda.InsertUpdateDeleteRecord("drop table " & mTableName)
         Call gda.InsertUpdateDeleteRecord("Select * into " & mTableName & " from tempsp2 where sysip = '##' and vtype = '##'")
         Call gda.InsertUpdateDeleteRecord("alter table " & mTableName & " add Trfitemc int")
         Call PickBillDetails(lVtype, lVdt, lVno)
-        Call ExportTrfNoteFile(mPath, mTableName, "TEMP")
+        Call ExportTrfNoteFile(lPath, mTableName, "TEMP")
         Call gda.InsertUpdateDeleteRecord("drop table " & mTableName)
         Call gda.InsertUpdateDeleteRecord("update salepurchase1 set LrNo = '##' where vtyp = '" & lVtype & "' and vdt = '" & Format(lVdt, DateFormat) & "' and vno = " & lVno & " and acno = " & lAcno)
         Exit Sub
@@ -954,9 +950,7 @@ Error1:
     End Sub
     Private Sub ImportOrder(ByVal lAcno As Long, ByVal lFilename As String, ByVal lMaxOrdno As Long, ByVal lSman As Long)
         On Error GoTo Error1
-        Dim lFilePath As String
-        lFilePath = gFtplocalFolderPath & lFilename
-        Dim mFilePath As String = lFilePath
+        Dim mFilePath As String = gFtplocalFolderPath & lFilename
         If IO.File.Exists(mFilePath) Then
             Call FillSuppRENREROOrderTxt(lAcno, mFilePath, lFilename, lMaxOrdno, lSman)
         End If
@@ -1122,8 +1116,7 @@ Error1:
             For Each lFiles In mfilename
                 Dim fi As FileInfo = New FileInfo(lFiles)
                 DeleteFile(gUri, fi.Name.ToString)
-                Dim request As FtpWebRequest = FtpWebRequest.Create(gUri)
-                request = FtpWebRequest.Create(gUri & "/" & fi.Name.ToString)
+                Dim request As FtpWebRequest = FtpWebRequest.Create(gUri & "/" & fi.Name.ToString)
                 request.Credentials = New NetworkCredential(gFtpusername, gFtppassword)
                 request.Method = WebRequestMethods.Ftp.UploadFile
                 ' Copy the contents of the file to the request stream.
