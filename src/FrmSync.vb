@@ -714,7 +714,7 @@ Exitesm:
                 Exit Sub
             End If
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
         Dim lTransno As Integer
         dr = gda.GetRecords("select Srl from billtrackmst where AlterCode = 'DO'")
@@ -902,7 +902,7 @@ Error1:
                 Exit Sub
             End If
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
 
         '**FTP PART BEGIN HERE
@@ -1012,7 +1012,7 @@ Error1:
             mRate = Val(t)
             mStr = "insert into porder(acno,slcd,itemc,porderno,orderdt,ordno,odt,qty,rate,Tag,uid) " & _
                       " values(" & lAcno & ",'GL'," & mItemc & "," & mSrlno & ", '" & Format(CDate(mOdt), DateFormat) & "'," & _
-                              lMaxOrdno & ",'" & Format(Now, DateFormat) & "', " & Val(mQty) & "," & Val(mRate) & ",'N','FTP')"
+                              lMaxOrdno & ",'" & Format(Now, DateFormat) & "', " & mQty & "," & mRate & ",'N','FTP')"
             gda.InsertUpdateDeleteRecord(mStr, lTrn)
         End While
         lTrn.Commit()
@@ -1051,7 +1051,7 @@ Error1:
                 Exit Sub
             End If
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
         Try
             'Download File by file in mdirectory
@@ -1108,29 +1108,29 @@ Error1:
                 Exit Sub
             End If
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
 
         Call CreateRootFolder()
         Try
             For Each lFiles In mfilename
                 Dim fi As FileInfo = New FileInfo(lFiles)
-                DeleteFile(gUri, fi.Name.ToString)
-                Dim request As FtpWebRequest = FtpWebRequest.Create(gUri & "/" & fi.Name.ToString)
+                DeleteFile(gUri, fi.Name)
+                Dim request As FtpWebRequest = FtpWebRequest.Create(gUri & "/" & fi.Name)
                 request.Credentials = New NetworkCredential(gFtpusername, gFtppassword)
                 request.Method = WebRequestMethods.Ftp.UploadFile
                 ' Copy the contents of the file to the request stream.
-                Dim sourceStream As System.IO.FileStream = File.OpenRead(gFtplocalFolderPathBT & "\" & fi.Name.ToString)
+                Dim sourceStream As System.IO.FileStream = File.OpenRead(gFtplocalFolderPathBT & "\" & fi.Name)
                 Dim fileContents(CInt(sourceStream.Length) - 1) As Byte
                 sourceStream.Read(fileContents, 0, fileContents.Length)
                 sourceStream.Close()
                 Dim requestStream As System.IO.Stream = request.GetRequestStream()
                 requestStream.Write(fileContents, 0, fileContents.Length)
                 requestStream.Close()
-                System.IO.File.Delete(gFtplocalFolderPathBT & "\" & fi.Name.ToString)
+                System.IO.File.Delete(gFtplocalFolderPathBT & "\" & fi.Name)
             Next
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
 
         [Switch](True)

@@ -74,7 +74,7 @@ Err_Handler:
 
         Catch ex As Exception
             If sr IsNot Nothing Then sr.Close()
-            MsgBox(ex.Message.ToString())
+            MsgBox(ex.Message)
         End Try
     End Sub
     Public Function CheckFTP_Detail() As Boolean
@@ -91,7 +91,7 @@ Err_Handler:
         Catch ex As FileNotFoundException
 
         Catch ex As Exception
-            MsgBox(ex.Message.ToString())
+            MsgBox(ex.Message)
         End Try
     End Function
     Public Sub CheckServerDetail()
@@ -99,9 +99,9 @@ On Error GoTo Err_Handler
 
         Dim sr As StreamReader
         sr = My.Computer.FileSystem.OpenTextFileReader(Application.StartupPath & "\ServerDetail.txt")
-        gServerUserID = Decrypt(sr.ReadLine.ToString())
+        gServerUserID = Decrypt(sr.ReadLine)
         If Not sr.EndOfStream Then
-            gServerUserPWD = Decrypt(sr.ReadLine.ToString())
+            gServerUserPWD = Decrypt(sr.ReadLine)
         End If
         sr.Close()
 Exit Sub
@@ -180,7 +180,7 @@ Err_Handler:
         Catch ex As FileNotFoundException
 
         Catch ex As Exception
-            MsgBox(ex.Message.ToString())
+            MsgBox(ex.Message)
         End Try
     End Function
 End Module
