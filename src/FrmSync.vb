@@ -566,17 +566,17 @@ Start:
     End Sub
     Public Function CheckStatusErr() As Boolean
         Select Case mStatusCode
-            Case 400
+            Case HttpStatusCode.BadRequest
                 Return True
-            Case 401
+            Case HttpStatusCode.Unauthorized
                 Return True
-            Case 403
+            Case HttpStatusCode.Forbidden
                 Return True
-            Case 404
+            Case HttpStatusCode.NotFound
                 Return True
-            Case 405
+            Case HttpStatusCode.MethodNotAllowed
                 Return True
-            Case 412  'Precondition Failed
+            Case HttpStatusCode.PreconditionFailed
                 Return True
         End Select
         If mStatusCode > 400 Then
