@@ -1095,7 +1095,7 @@ Error1:
     End Sub
     Private Sub UploadBTToFTP()
         Dim lFiles As String
-        Dim gUri As String = gFtpurl & gFtpFolderPathBT
+        Dim lUri As String = gFtpurl & gFtpFolderPathBT
         Dim mfilename() As String
         'Made by the first export; until then there is nothing to upload.
         Directory.CreateDirectory(gFtplocalFolderPathBT)
@@ -1115,8 +1115,8 @@ Error1:
         Try
             For Each lFiles In mfilename
                 Dim fi As FileInfo = New FileInfo(lFiles)
-                DeleteFile(gUri, fi.Name)
-                Dim request As FtpWebRequest = FtpWebRequest.Create(gUri & "/" & fi.Name)
+                DeleteFile(lUri, fi.Name)
+                Dim request As FtpWebRequest = FtpWebRequest.Create(lUri & "/" & fi.Name)
                 request.Credentials = New NetworkCredential(gFtpusername, gFtppassword)
                 request.Method = WebRequestMethods.Ftp.UploadFile
                 ' Copy the contents of the file to the request stream.
