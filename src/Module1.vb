@@ -19,28 +19,26 @@ Module Module1
     Public Function Connect() As Boolean
         On Error GoTo Err_Handler
         Dim sr As StreamReader = My.Computer.FileSystem.OpenTextFileReader(My.Application.Info.DirectoryPath & "\ServerName.txt")
-        Dim path As String = sr.ReadLine()
-        Dim mSource As String
-        If path = "" Then
+        Dim mServerName As String = sr.ReadLine()
+        If mServerName = "" Then
             MsgBox("Server Name not specified", MsgBoxStyle.Critical)
             End
         End If
         gDBaseName = sr.ReadLine()
-        mSource = gDBaseName
         CheckServerDetail()
         If gDBaseName = "" Then
             MsgBox("Database Name not specified", MsgBoxStyle.Critical + MsgBoxStyle.OkCancel)
             End
         End If
         If gServerUserID = "" Then
-            db.ConnectionString = "data source = " & path & ";Integrated Security=True;Initial catalog=" & gDBaseName & ";MultipleActiveResultSets=True"
+            db.ConnectionString = "data source = " & mServerName & ";Integrated Security=True;Initial catalog=" & gDBaseName & ";MultipleActiveResultSets=True"
         Else
-            db.ConnectionString = "Data Source= " & path & ";Initial Catalog= " & gDBaseName & ";Persist Security Info=True;User ID=" & gServerUserID & ";password = " & gServerUserPWD & ";MultipleActiveResultSets=True"
+            db.ConnectionString = "Data Source= " & mServerName & ";Initial Catalog= " & gDBaseName & ";Persist Security Info=True;User ID=" & gServerUserID & ";password = " & gServerUserPWD & ";MultipleActiveResultSets=True"
         End If
 
         sr.Close()
         db.Open()
-        gServerName = path
+        gServerName = mServerName
         Return True
 Err_Handler:
         Select Case Err.Number
