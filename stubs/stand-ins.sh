@@ -26,7 +26,11 @@ fi
 wait_port() { for _ in $(seq 60); do (echo >"/dev/tcp/127.0.0.1/$1") 2>/dev/null && return 0; sleep 1; done; echo "nothing listens on port $1" >&2; return 1; }
 
 # PostgreSQL: the login and, when it is missing, the database with its schema
-pg_ctlcluster "$(ls /etc/postgresql | sort -n | tail -1)" main start 2>/dev/null || true
+pgver=$(ls /etc/postgresql | sort -n | tail -1)
+# (a machine stopped without shutting PostgreSQL down keeps its socket's lock file, whose pid may by now be
+# another process's, and PostgreSQL then will not start: when the cluster is down, that file goes)
+pg_ctlcluster "$pgver" main status >/dev/null 2>&1 || rm -f /var/run/postgresql/.s.PGSQL.5432.lock
+pg_ctlcluster "$pgver" main start 2>/dev/null || true
 wait_port 5432
 pgsql() { su postgres -c "psql -qtAc \"$1\""; }
 [ "$(pgsql "select 1 from pg_roles where rolname = 'orderimport'")" = 1 ] || pgsql "create role orderimport login password 'orderimport'"
@@ -65,7 +69,7 @@ nohup /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 21 -u ftpuser -P FTP_PASSWOR
 wait_port 21
 
 if [ -z "${DISPLAY:-}" ]; then
-  pgrep -f "Xvfb :99" >/dev/null || { nohup Xvfb :99 -screen 0 1024x768x24 >"$logs/xvfb.log" 2>&1 & sleep 1; }
+  pgrep -f "Xvfb :99" >/dev/null || { rm -f /tmp/.X99-lock; nohup Xvfb :99 -screen 0 1024x768x24 >"$logs/xvfb.log" 2>&1 & sleep 1; }
   export DISPLAY=:99
   pgrep -x openbox >/dev/null || { nohup openbox >"$logs/openbox.log" 2>&1 & sleep 1; }
   pgrep -x trayer >/dev/null || { nohup trayer >"$logs/trayer.log" 2>&1 & sleep 1; }
