@@ -27,9 +27,11 @@ wait_port() { for _ in $(seq 60); do (echo >"/dev/tcp/127.0.0.1/$1") 2>/dev/null
 
 # PostgreSQL: the login and, when it is missing, the database with its schema
 pgver=$(ls /etc/postgresql | sort -n | tail -1)
-# (a machine stopped without shutting PostgreSQL down keeps its socket's lock file, whose pid may by now be
-# another process's, and PostgreSQL then will not start: when the cluster is down, that file goes)
-pg_ctlcluster "$pgver" main status >/dev/null 2>&1 || rm -f /var/run/postgresql/.s.PGSQL.5432.lock
+# (a machine stopped without shutting PostgreSQL down keeps its socket's lock file, whose pid may by then be
+# another process's or a killed server's not yet reaped, and PostgreSQL then will not start: when that pid is
+# no running postgres, the test pg_ctlcluster makes of its pid file, the lock file goes)
+lock=/var/run/postgresql/.s.PGSQL.5432.lock
+if [ -f "$lock" ] && ! grep -qaw postgres "/proc/$(head -n 1 "$lock")/cmdline" 2>/dev/null; then rm -f "$lock"; fi
 pg_ctlcluster "$pgver" main start 2>/dev/null || true
 wait_port 5432
 pgsql() { su postgres -c "psql -qtAc \"$1\""; }
@@ -68,11 +70,12 @@ mkdir -p "$FTP_ROOT/Orders"
 nohup /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 21 -u ftpuser -P FTP_PASSWORD -d "$FTP_ROOT" -w >"$logs/ftp.log" 2>&1 &
 wait_port 21
 
+# (found by their command lines, which a process killed with a stopped machine and not yet reaped has lost)
 if [ -z "${DISPLAY:-}" ]; then
   pgrep -f "Xvfb :99" >/dev/null || { rm -f /tmp/.X99-lock; nohup Xvfb :99 -screen 0 1024x768x24 >"$logs/xvfb.log" 2>&1 & sleep 1; }
   export DISPLAY=:99
-  pgrep -x openbox >/dev/null || { nohup openbox >"$logs/openbox.log" 2>&1 & sleep 1; }
-  pgrep -x trayer >/dev/null || { nohup trayer >"$logs/trayer.log" 2>&1 & sleep 1; }
+  pgrep -fx openbox >/dev/null || { nohup openbox >"$logs/openbox.log" 2>&1 & sleep 1; }
+  pgrep -fx trayer >/dev/null || { nohup trayer >"$logs/trayer.log" 2>&1 & sleep 1; }
 fi
 export MONO_IOMAP=all
 
