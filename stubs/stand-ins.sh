@@ -26,13 +26,12 @@ fi
 wait_port() { for _ in $(seq 60); do (echo >"/dev/tcp/127.0.0.1/$1") 2>/dev/null && return 0; sleep 1; done; echo "nothing listens on port $1" >&2; return 1; }
 
 # PostgreSQL: the login and, when it is missing, the database with its schema
-pgver=$(ls /etc/postgresql | sort -n | tail -1)
 # (a machine stopped without shutting PostgreSQL down keeps its socket's lock file, whose pid may by then be
 # another process's or a killed server's not yet reaped, and PostgreSQL then will not start: when that pid is
 # no running postgres, the test pg_ctlcluster makes of its pid file, the lock file goes)
 lock=/var/run/postgresql/.s.PGSQL.5432.lock
 if [ -f "$lock" ] && ! grep -qaw postgres "/proc/$(head -n 1 "$lock")/cmdline" 2>/dev/null; then rm -f "$lock"; fi
-pg_ctlcluster "$pgver" main start 2>/dev/null || true
+pg_ctlcluster "$(ls /etc/postgresql | sort -n | tail -1)" main start 2>/dev/null || true
 wait_port 5432
 pgsql() { su postgres -c "psql -qtAc \"$1\""; }
 [ "$(pgsql "select 1 from pg_roles where rolname = 'orderimport'")" = 1 ] || pgsql "create role orderimport login password 'orderimport'"
